@@ -1,0 +1,1 @@
+<%@ WebService Class="ConnectWebService.Service1" %>
