@@ -8,6 +8,7 @@ Namespace ServerSideMessaging
 <System.ComponentModel.DefaultProperty("Title"), System.Web.UI.ToolboxData("<{0}:SSMessage runat=server></{0}:SSMessage>")> _
 Public Class SSMessage
     Inherits System.Web.UI.WebControls.WebControl
+    Implements INamingContainer
 
 #Region "Variables"
     Dim _strTitle As String = "Server Side Messaging v1.0"
