@@ -1104,8 +1104,6 @@ Public Class WebPart1 : Inherits WebPart
 
         Next i
 
-        txtTemplateName.Text = rows(0).Item("name")
-
         On Error Resume Next
         Err.Clear()
 
