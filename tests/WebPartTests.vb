@@ -13,6 +13,7 @@ Public Class WebPartTests
     Private Shared ReadOnly SiteFolder As String = Path.Combine(Root, "001_ScandAllWP2003", "src")
     Private Shared ReadOnly DataFile As String = Path.Combine(SiteFolder, "wpresources", "ScandAll", "ScandAll2001.XML")
     Private Shared ReadOnly ConfigFile As String = Path.Combine(SiteFolder, "Web.config")
+    Private Const ConfiguredUser As String = "SCANDOMAIN\scanuser"
     Private Const InputError As String = "未入力の項目があります。全ての項目に値を入力して下さい。"
     Private Const DataLoadError As String = "テンプレート情報が不正です。コーディネータに連絡して下さい。"
 
@@ -25,17 +26,26 @@ Public Class WebPartTests
         LogOn("TESTDOMAIN\u" & Guid.NewGuid().ToString("N").Substring(0, 8))
     End Sub
 
+    ' Puts the files back once the site serves the part to the configured user again, so that the next
+    ' requests don't meet the restarting site; that first visit's copy of the templates goes too.
     Public Sub Dispose() Implements IDisposable.Dispose
+        File.WriteAllBytes(DataFile, _savedData)
         File.WriteAllBytes(ConfigFile, _savedConfig)
+        WaitForUser(ConfiguredUser)
         File.WriteAllBytes(DataFile, _savedData)
     End Sub
 
-    ' Names the logon user in Web.config and opens the page as that user once the site has restarted: the
-    ' part's script then names the user's workspace, the name after DOMAIN\.
+    ' Names the logon user in Web.config and opens the page as that user.
     Private Sub LogOn(ByVal user As String)
         _user = user
+        File.WriteAllText(ConfigFile, Encoding.UTF8.GetString(_savedConfig).Replace(ConfiguredUser, user))
+        WaitForUser(user)
+    End Sub
+
+    ' Opens the page in a new browser until the restarted site serves it to the user: the part's script
+    ' then names the user's workspace, the name after DOMAIN\.
+    Private Sub WaitForUser(ByVal user As String)
         _browser = New Browser
-        File.WriteAllText(ConfigFile, Encoding.UTF8.GetString(_savedConfig).Replace("SCANDOMAIN\scanuser", user))
         For attempt As Integer = 1 To 120
             Thread.Sleep(500)
             Try
