@@ -15,6 +15,10 @@ events {}
 http {
   access_log off;
   client_max_body_size 64m;
+  upstream mono {
+    server 127.0.0.1:9081;
+    keepalive 8;
+  }
   server {
     listen 127.0.0.1:80;
     root $root/001_ScandAllWP2003/src;
@@ -24,7 +28,7 @@ http {
       fastcgi_param PATH_INFO "";
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_keep_conn on;
-      fastcgi_pass 127.0.0.1:9081;
+      fastcgi_pass mono;
     }
   }
 }
