@@ -174,8 +174,9 @@ Public Class WebPartTests
         Assert.Equal({"contract.pdf", "http://127.0.0.1/docs", "on", "Second"}, {visit.Value("WebPart1$FileName"), visit.Value("WebPart1$Folder"), visit.Value("WebPart1$Checkin"), visit.Value("WebPart1$selTemp")})
     End Sub
 
-    <Fact> Public Sub HelpPage_IsServed()
-        Assert.Contains("ScandAll", New Browser().Open("/wpresources/ScandAll/S2KSPSHELP.htm"))
+    <Fact> Public Sub HelpButton_OpensTheServedHelpPage()
+        Dim helpUrl As String = RegularExpressions.Regex.Match(_browser.Page, "m_strHelpPath = ""(http:[^""]*S2KSPSHELP\.htm)""").Groups(1).Value
+        Assert.Contains("ScandAll Web Part", New Net.Http.HttpClient().GetStringAsync(helpUrl.Replace("\", "/")).Result)
     End Sub
 
 End Class
