@@ -6,8 +6,6 @@ Imports System.Web.UI
 Namespace Microsoft.SharePoint.WebPartPages
 
     Public Enum Storage
-        None
-        [Shared]
         Personal
     End Enum
 
