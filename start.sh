@@ -23,6 +23,7 @@ http {
     listen 127.0.0.1:80;
     root $root/001_ScandAllWP2003/src;
     index Default.aspx;
+    charset utf-8;
     location / {
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";

@@ -14,6 +14,7 @@ Public Class MessageBoxTests
         Assert.Contains("name=""YesNoBox$btnYES""", page)
         Assert.Contains("name=""YesNoBox$btnNO""", page)
         Assert.DoesNotContain("name=""YesNoBox$btnOK""", page)
+        Assert.Equal("utf-8", New Net.Http.HttpClient().GetAsync(Site & "/MessageBox.aspx").Result.Content.Headers.ContentType.CharSet)
         Assert.Equal(43, New Net.Http.HttpClient().GetByteArrayAsync(Site & "/images/warning.gif").Result.Length)
     End Sub
 

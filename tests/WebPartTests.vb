@@ -100,6 +100,7 @@ Public Class WebPartTests
         Assert.Contains("Function showDetailWebPart1( )", page)
         Assert.DoesNotContain("_WPQ_", page)
         Assert.DoesNotContain("_LogonUser_", page)
+        Assert.Equal("utf-8", New Net.Http.HttpClient().GetAsync(Site & "/").Result.Content.Headers.ContentType.CharSet)
     End Sub
 
     <Fact> Public Sub FirstVisit_CopiesTheDefaultTemplatesToTheUserOnce()
