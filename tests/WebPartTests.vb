@@ -115,12 +115,18 @@ Public Class WebPartTests
         Assert.Equal(defaults.Length, Templates(first).Length)
     End Sub
 
-    <Fact> Public Sub DataFileWithNoTemplateForTheUserAndNoDefault_ShowsTheDataLoadError()
+    <Fact> Public Sub DataFileWithNoTemplateForTheUserAndNoDefault_OrUnreadable_ShowsTheDataLoadError()
         File.WriteAllText(DataFile, Encoding.UTF8.GetString(_savedData).Replace("<user_ID>default</user_ID>", "<user_ID>OTHER.user</user_ID>"))
         _browser.Open("/")
         Assert.Contains(DataLoadError, _browser.Page)
         Assert.DoesNotContain("name=""WebPart1$FileName""", _browser.Page)
         Assert.Empty(Templates())
+        ' A data file that can't be read, on a visit and on a postback of the form shown before it broke.
+        File.WriteAllBytes(DataFile, _savedData)
+        _browser.Open("/")
+        File.WriteAllText(DataFile, "unreadable")
+        Assert.Contains(DataLoadError, New Browser().Open("/"))
+        Assert.Contains(DataLoadError, _browser.Post("/", "WebPart1$TemplateName", "New", "WebPart1$AddBtm", "追加"))
     End Sub
 
     <Fact> Public Sub PickingATemplate_ShowsItsSettings()

@@ -1341,6 +1341,7 @@ L0:
 
     Private Sub drpTemplate_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles drpTemplate.SelectedIndexChanged
 
+        If m_bDataLoadFailed Then Exit Sub
         SetProperties(False, False)
 
         setExsitProperty(m_preTemplateName)
@@ -1535,6 +1536,7 @@ L0:
     End Sub
 
     Private Sub btnAdd_Command(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.CommandEventArgs) Handles btnAdd.Command
+        If m_bDataLoadFailed Then Exit Sub
         addTemplate()
         SetProperties(False, True)
     End Sub
@@ -1602,6 +1604,7 @@ L0:
         Dim rows() As DataRow
         Dim row As DataRow
 
+        If m_bDataLoadFailed Then Exit Sub
         rows = m_TemplateSet.Tables("Templates").Select("user_ID = '" & m_strUserTag & "' AND name = '" & Replace(Page.Request.Form(txtTemplateName.UniqueID), "'", "''") & "'")
 
         If rows.Length > 0 Then
@@ -1648,6 +1651,7 @@ L0:
         Dim rows() As DataRow
         Dim row As DataRow
 
+        If m_bDataLoadFailed Then Exit Sub
         SetProperties(False, False)
 
         rows = m_TemplateSet.Tables("Templates").Select("user_ID = '" & m_strUserTag & "' AND name = '" & Replace(Page.Request.Form(drpTemplate.UniqueID), "'", "''") & "'")
@@ -1676,6 +1680,7 @@ L0:
         Dim i As Integer
 
         Dim rows() As DataRow
+        If m_bDataLoadFailed Then Exit Sub
         rows = m_TemplateSet.Tables("Templates").Select("user_ID = '" & m_strUserTag & "'")
 
         If rows.Length > 1 Then
