@@ -1702,6 +1702,7 @@ L0:
             drpTemplate.SelectedIndex = 0
 
         Else
+            On Error Resume Next
             drpTemplate.SelectedValue = m_preTemplateName
         End If
 
