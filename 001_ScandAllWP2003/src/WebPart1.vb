@@ -139,7 +139,7 @@ Public Class WebPart1 : Inherits WebPart
         System.ComponentModel.Category("Miscellaneous"), _
         System.ComponentModel.BrowsableAttribute(False), _
         FriendlyName("Password"), _
-        WebPartStorage(Storage.Personal)> _
+        WebPartStorage(Storage.None)> _
         Public Property Password() As String
         Get
             Return m_strPassword

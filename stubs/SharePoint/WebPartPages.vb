@@ -6,6 +6,7 @@ Imports System.Web.UI
 Namespace Microsoft.SharePoint.WebPartPages
 
     Public Enum Storage
+        None
         Personal
     End Enum
 
