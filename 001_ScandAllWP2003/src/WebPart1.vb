@@ -676,7 +676,7 @@ Public Class WebPart1 : Inherits WebPart
         output.RenderBeginTag(HtmlTextWriterTag.Br)
         output.RenderEndTag()
 
-        output.AddAttribute(HtmlTextWriterAttribute.Bordercolor, "red")
+        output.AddAttribute("color", "red")
         output.RenderBeginTag(HtmlTextWriterTag.Font)
         output.Write(SPEncode.HtmlEncode("*") & vbLf)
         output.RenderEndTag() 'Font
@@ -684,7 +684,7 @@ Public Class WebPart1 : Inherits WebPart
         output.RenderBeginTag(HtmlTextWriterTag.Br)
         output.RenderEndTag()
 
-        output.AddAttribute(HtmlTextWriterAttribute.Bordercolor, "red")
+        output.AddAttribute("color", "red")
         output.RenderBeginTag(HtmlTextWriterTag.Font)
         output.Write(SPEncode.HtmlEncode("*") & vbLf)
         output.RenderEndTag() 'Font
@@ -692,7 +692,7 @@ Public Class WebPart1 : Inherits WebPart
         output.RenderBeginTag(HtmlTextWriterTag.Br)
         output.RenderEndTag()
 
-        output.AddAttribute(HtmlTextWriterAttribute.Bordercolor, "red")
+        output.AddAttribute("color", "red")
         output.RenderBeginTag(HtmlTextWriterTag.Font)
         output.Write(SPEncode.HtmlEncode("*") & vbLf)
         output.RenderEndTag() 'Font
