@@ -182,6 +182,7 @@ Public Class SSMessage
     End Sub
 
     Protected Overrides Sub OnPreRender(ecx As EventArgs)
+        MyBase.OnPreRender(ecx)
         ' The label is found by the ID "lblmsg" set in CreateChildControls. The text is set again
         ' here so a Message changed during event handling still shows.
         Dim msg As Label = CType(Me.FindControl("lblmsg"), Label)
