@@ -331,6 +331,7 @@ ErrorHandler:
         pFile = spWeb.GetFile(strFileFullUrl)
         Dim fieldItem As Microsoft.SharePoint.SPListItem
         fieldItem = pFile.Item
+        On Error GoTo ErrorHandler
 
         If pFile.Exists Then
             Dim field As Microsoft.SharePoint.SPField
