@@ -121,6 +121,7 @@ Public Class ServiceTests
         Assert.Equal("-1", Soap("webFileStatus", "strInFileUrl", missing))
         Assert.Equal("-3", Soap("webCheckOut", "strOutFile", missing))
         Assert.Equal("", Soap("webGetFileCheckOutBy", "strInFileUrl", missing))
+        Assert.Equal("0", Soap("webGetFieldList", "strInFileUrl", missing))
         Assert.Equal("-3", Soap("webCheckIn", "strInFileUrl", missing, "strCheckInComment", "", "strTitle", "", "strKeywords", "", "strDescription", ""))
         Assert.Equal("-3", Soap("AddFileProperty", "strFileFullUrl", missing, "strTitle", "", "strKeywords", "", "strDescription", ""))
         Assert.Equal("-1", Soap("webGetVersionID", "strInFileUrl", missing))

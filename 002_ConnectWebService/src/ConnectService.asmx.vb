@@ -404,7 +404,7 @@ ErrorHandler:
         pRequest = Nothing
         pResponse = Nothing
         pContext = Nothing
-        Return Err.Number
+        Return 0
     End Function
 
     <WebMethod()> Public Function webGetVersionID(ByVal strInFileUrl As String) As Integer
