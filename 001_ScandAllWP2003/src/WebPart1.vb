@@ -1244,6 +1244,7 @@ L0:
             Else
                 m_preTemplateName = Page.Request.Form(drpTemplate.UniqueID)
 
+                On Error Resume Next
                 drpTemplate.SelectedValue = m_preTemplateName
             End If
         End If
