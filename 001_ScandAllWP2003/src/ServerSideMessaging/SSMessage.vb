@@ -181,8 +181,8 @@ Public Class SSMessage
         Controls.Add(New LiteralControl(_str))
     End Sub
 
-    Protected Overrides Sub OnPreRender(ecx As EventArgs)
-        MyBase.OnPreRender(ecx)
+    Protected Overrides Sub OnPreRender(e As EventArgs)
+        MyBase.OnPreRender(e)
         ' The label is found by the ID "lblmsg" set in CreateChildControls. The text is set again
         ' here so a Message changed during event handling still shows.
         Dim msg As Label = CType(Me.FindControl("lblmsg"), Label)
