@@ -12,7 +12,7 @@ Public Class SSMessage
 
 #Region "Variables"
     Dim _strTitle As String = "Server Side Messaging v1.0"
-    Dim _strErrorMessage As String = String.Empty
+    Dim _strMessage As String = String.Empty
     ''' <summary>
     ''' Default box is an error message with an OK button.
     ''' </summary>
@@ -48,10 +48,10 @@ Public Class SSMessage
 
     <Category("MessageBoxSetting"), Description("Put your message text"), Browsable(True), Bindable(True)> Public Property Message() As String
         Get
-            Return _strErrorMessage
+            Return _strMessage
         End Get
         Set(Value As String)
-            _strErrorMessage = Value
+            _strMessage = Value
         End Set
     End Property
 
@@ -117,7 +117,7 @@ Public Class SSMessage
         btnNO.CssClass = "login"
         btnNO.CausesValidation = False
         lbl.ID = "lblmsg"
-        lbl.Text = _strErrorMessage
+        lbl.Text = _strMessage
 
         Select Case (_MessageType)
             Case (enMessageType.ERR)
@@ -186,7 +186,7 @@ Public Class SSMessage
         ' The label is found by the ID "lblmsg" set in CreateChildControls. The text is set again
         ' here so a Message changed during event handling still shows.
         Dim msg As Label = CType(Me.FindControl("lblmsg"), Label)
-        msg.Text = _strErrorMessage
+        msg.Text = _strMessage
 
         ' Hidden buttons are not rendered. YESNO shows YES and NO, and any other value falls back
         ' to OK only.
