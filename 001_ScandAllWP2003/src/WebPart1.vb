@@ -1132,7 +1132,7 @@ Public Class WebPart1 : Inherits WebPart
 
         m_TemplateSet = New DataSet
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         m_TemplateSet.ReadXml(m_strXmlFile, XmlReadMode.ReadSchema)
 
@@ -1159,7 +1159,7 @@ Public Class WebPart1 : Inherits WebPart
 
         Return True
 
-L0:
+ErrorHandler:
         Return False
     End Function
 
@@ -1388,7 +1388,7 @@ L0:
 
         strFeedMode = Page.Request.Form(drpFeedMode.UniqueID)
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         'search has been connected or not
         rows = m_TemplateSet.Tables("Templates").Select("user_ID = '" & m_strUserTag & "' AND name = '" & Replace(txtTemplateName.Text, "'", "''") & "'")
@@ -1419,7 +1419,7 @@ L0:
 
         Return True
 
-L0:
+ErrorHandler:
         Err.Clear()
 
         AlertMsg(_Server_ERR)
@@ -1457,7 +1457,7 @@ L0:
 
         strFeedMode = Page.Request.Form(drpFeedMode.UniqueID)
 
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
 
         row = m_TemplateSet.Tables("Templates").NewRow
 
@@ -1481,7 +1481,7 @@ L0:
 
         Return True
 
-L0:
+ErrorHandler:
         Err.Clear()
 
         AlertMsg(_Server_ERR)
