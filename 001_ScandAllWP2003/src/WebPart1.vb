@@ -1026,7 +1026,6 @@ Public Class WebPart1 : Inherits WebPart
     Private Function changeMark(ByVal preUserName As Object) As String
 
         Dim nPos As Integer
-        Dim firstAccess As String
         Dim strUserName As String
 
         nPos = InStr(preUserName, "\")
