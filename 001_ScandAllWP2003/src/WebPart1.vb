@@ -1541,16 +1541,13 @@ ErrorHandler:
         SetProperties(False, True)
     End Sub
 
-    Private Function replaceString(ByVal str1 As Object, ByVal str2 As Object) As String
+    Private Function replaceString(ByVal strMsg As Object, ByVal strValue As Object) As String
 
         Dim nPos As Integer
-        Dim str3 As String
 
-        nPos = InStr(str1, "%")
+        nPos = InStr(strMsg, "%")
 
-        str3 = Left(str1, nPos - 1) + str2 + Right(str1, Len(str1) - nPos)
-
-        Return str3
+        Return Left(strMsg, nPos - 1) + strValue + Right(strMsg, Len(strMsg) - nPos)
 
     End Function
 
