@@ -1368,7 +1368,7 @@ ErrorHandler:
         Dim strTemplateName As String
         Dim nSaveType As Integer
         Dim strImageType As String
-        Dim strResolution As Double
+        Dim dblResolution As Double
         Dim strPageSize As String
         Dim strDirection As String
         Dim strFeedMode As String
@@ -1380,7 +1380,7 @@ ErrorHandler:
         nSaveType = Page.Request.Form(drpSaveFormat.UniqueID)
 
         strImageType = Page.Request.Form(drpImageType.UniqueID)
-        strResolution = Page.Request.Form(drpResolution.UniqueID)
+        dblResolution = Page.Request.Form(drpResolution.UniqueID)
 
         strPageSize = Page.Request.Form(drpPageSize.UniqueID)
         strDirection = Page.Request.Form(drpDirection.UniqueID)
@@ -1403,7 +1403,7 @@ ErrorHandler:
             row("savetype") = nSaveType
 
             row("pixeltype") = strImageType
-            row("resolution") = strResolution
+            row("resolution") = dblResolution
 
             row("papersize") = strPageSize
             row("orientation") = strDirection
@@ -1438,7 +1438,7 @@ ErrorHandler:
         Dim strTemplateName As String
         Dim nSaveType As Integer
         Dim strImageType As String
-        Dim strResolution As Double
+        Dim dblResolution As Double
         Dim strPageSize As String
         Dim strDirection As String
         Dim strFeedMode As String
@@ -1449,7 +1449,7 @@ ErrorHandler:
         nSaveType = Page.Request.Form(drpSaveFormat.UniqueID)
 
         strImageType = Page.Request.Form(drpImageType.UniqueID)
-        strResolution = Page.Request.Form(drpResolution.UniqueID)
+        dblResolution = Page.Request.Form(drpResolution.UniqueID)
 
         strPageSize = Page.Request.Form(drpPageSize.UniqueID)
         strDirection = Page.Request.Form(drpDirection.UniqueID)
@@ -1465,7 +1465,7 @@ ErrorHandler:
         row("savetype") = nSaveType
 
         row("pixeltype") = strImageType
-        row("resolution") = strResolution
+        row("resolution") = dblResolution
 
         row("papersize") = strPageSize
         row("orientation") = strDirection
