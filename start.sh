@@ -21,7 +21,7 @@ http {
   }
   server {
     listen 127.0.0.1:80;
-    root $root/001_ScandAllWP2003/src;
+    root $root/ScandAllWP2003/src;
     index Default.aspx;
     charset utf-8;
     location / {
@@ -34,7 +34,7 @@ http {
   }
 }
 CONF
-fastcgi-mono-server4 --applications="/:$root/001_ScandAllWP2003/src,/ConnectWebService:$root/002_ConnectWebService/src" --socket=tcp:127.0.0.1:9081 &
+fastcgi-mono-server4 --applications="/:$root/ScandAllWP2003/src,/ConnectWebService:$root/ConnectWebService/src" --socket=tcp:127.0.0.1:9081 &
 servers=$!
 nginx -c "$run/nginx.conf" &
 servers="$servers $!"

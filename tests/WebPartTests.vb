@@ -10,7 +10,7 @@ Imports Xunit
 Public Class WebPartTests
     Implements IDisposable
 
-    Private Shared ReadOnly SiteFolder As String = Path.Combine(Root, "001_ScandAllWP2003", "src")
+    Private Shared ReadOnly SiteFolder As String = Path.Combine(Root, "ScandAllWP2003", "src")
     Private Shared ReadOnly DataFile As String = Path.Combine(SiteFolder, "wpresources", "ScandAll", "ScandAll2001.XML")
     Private Shared ReadOnly ConfigFile As String = Path.Combine(SiteFolder, "Web.config")
     Private Const ConfiguredUser As String = "SCANDOMAIN\scanuser"
